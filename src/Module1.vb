@@ -46,11 +46,11 @@ Module Module1
             'Easy way to add up the characters
             Mix2 = Mid$(ApplicationKey, i Mod Len(ApplicationKey) + 1, 1)
             KeyModulo = (Asc(Mix2) * i * (Len(ApplicationKey)) + 1) Mod (Len(ValidCharacters)) + 1
-            C = Chr$(Asc(C) Xor KeyModulo)
+            C = Chr(Asc(C) Xor KeyModulo)
             ' This uses the untrimmed UserName length, so surrounding spaces change the key even
             ' though the characters come from the trimmed name.
             KeyModulo = (Asc(Mix2) * i * (Len(UserName)) + 1) Mod (Len(ValidCharacters)) + 1
-            C = Chr$(Asc(C) Xor KeyModulo)
+            C = Chr(Asc(C) Xor KeyModulo)
 
             ' With the 34 default characters, Mod 34 plus 1 gives an index from 1 to 34, always
             ' inside ValidCharacters.
