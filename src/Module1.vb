@@ -189,11 +189,11 @@ Module Module1
 
         s = Trim(sThePathAndName)
 
-        If InStr(s, "\") Then
+        If InStr(s, System.IO.Path.DirectorySeparatorChar) Then
             For i = Len(s) To 1 Step -1
-                If Mid(s, i, 1) = "\" Then
-                    ' The result keeps the trailing backslash, so "C:\V\a.mpg" gives "C:\V\"; with
-                    ' no backslash the function returns Nothing.
+                If Mid(s, i, 1) = System.IO.Path.DirectorySeparatorChar Then
+                    ' The result keeps the trailing separator, so "C:\V\a.mpg" gives "C:\V\"; with
+                    ' no separator the function returns Nothing.
                     GetPathFromPathAndName = Mid(s, 1, i)
                     Exit For
                 End If
@@ -253,7 +253,7 @@ Jumpout:
 
     Public Function AppPath() As String
         Dim s As String, sPath As String
-        ' This is the folder of the running executable, with a trailing backslash.
+        ' This is the folder of the running executable, with a trailing separator.
         s = System.Reflection.Assembly.GetExecutingAssembly.Location()
         sPath = GetPathFromPathAndName(s)
         AppPath = AddBackslash(sPath)
@@ -261,8 +261,8 @@ Jumpout:
 
 
     Public Function AddBackslash(ByVal sThePath As String) As String
-        If Right$(sThePath, 1) <> "\" Then
-            sThePath = sThePath & "\"
+        If Right$(sThePath, 1) <> System.IO.Path.DirectorySeparatorChar Then
+            sThePath = sThePath & System.IO.Path.DirectorySeparatorChar
         End If
         AddBackslash = sThePath
     End Function
@@ -421,7 +421,7 @@ Jumpout:
                         ' The result file is the recording's base name with ".txt" in the same
                         ' folder, so "C:\V\show.mpg" pairs with "show.txt"; recordings that
                         ' already have one are never queued.
-                        If Not System.IO.File.Exists(GetPathFromPathAndName(sTestFile) & "\" & GetNameWithNoExtensionFromPathAndName(sTestFile) & ".txt") Then
+                        If Not System.IO.File.Exists(GetPathFromPathAndName(sTestFile) & System.IO.Path.DirectorySeparatorChar & GetNameWithNoExtensionFromPathAndName(sTestFile) & ".txt") Then
                             list.Add(New System.IO.FileInfo(sTestFile))
                         End If
                     End If
@@ -444,7 +444,7 @@ Jumpout:
         For Each fi In list
             ' The result file is checked again here because each detector run blocks until it
             ' exits, and a result may appear for a later entry while earlier ones run.
-            If Not System.IO.File.Exists(GetPathFromPathAndName(fi.FullName) & "\" & GetNameWithNoExtensionFromPathAndName(fi.FullName) & ".txt") Then
+            If Not System.IO.File.Exists(GetPathFromPathAndName(fi.FullName) & System.IO.Path.DirectorySeparatorChar & GetNameWithNoExtensionFromPathAndName(fi.FullName) & ".txt") Then
 
                 Console.WriteLine(Now() & ": CommercialDetect: " & fi.FullName)
                 SaveTextToFile("CommercialDetectManager.log", Now() & ": CommercialDetect: " & fi.FullName)
@@ -477,7 +477,7 @@ Jumpout:
                             ' A file is an orphan when no ".mpg" with the same base name sits
                             ' beside it; only the last extension is stripped, so "show.vprj" pairs
                             ' with "show.mpg".
-                            If Not System.IO.File.Exists(GetPathFromPathAndName(sTestFile) & "\" & GetNameWithNoExtensionFromPathAndName(sTestFile) & ".mpg") Then
+                            If Not System.IO.File.Exists(GetPathFromPathAndName(sTestFile) & System.IO.Path.DirectorySeparatorChar & GetNameWithNoExtensionFromPathAndName(sTestFile) & ".mpg") Then
                                 Console.WriteLine(Now() & ": Deleting Orphan: " & sTestFile)
                                 SaveTextToFile("CommercialDetectManager.log", Now() & ": Deleteing Orphan: " & sTestFile)
                                 DestroyFile(sTestFile)

@@ -53,6 +53,15 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub SecondPassKeepsTheResultAndDetectsNothing()
+        File.WriteAllText(Rec("show.mpg"), "recording")
+        Run("/once", RecDir)
+        Run("/once", RecDir)
+        Assert.True(File.Exists(Rec("show.txt")))
+        Assert.Single(File.ReadAllLines(Path.Combine(WorkDir, "CommercialDetectManager.log")).Where(Function(s) s.Contains("CommercialDetect: ")))
+    End Sub
+
+    <Fact>
     Public Sub MissingFolderIsReportedAndTheOthersProcessed()
         File.WriteAllText(Rec("show.mpg"), "recording")
         Dim sOutput As String = Run("/once", Path.Combine(WorkDir, "missing"), RecDir)
