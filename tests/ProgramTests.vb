@@ -62,6 +62,27 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub PauseAndResumeARunningDetector()
+        Dim sRecording As String = Rec("live.mpg")
+        Process.Start("mkfifo", sRecording).WaitForExit()
+        Using detector As Process = Process.Start(Path.Combine(StubsDir, "CommercialDetect.exe"), sRecording)
+            Try
+                Assert.Contains("Commercial Detect Processes Found and Paused", Run("/p"))
+                Assert.Equal("T", File.ReadAllText("/proc/" & detector.Id & "/stat").Split(" "c)(2))
+                Assert.Contains("Commercial Detect Processes Found and Resumed", Run("/r"))
+                Assert.NotEqual("T", File.ReadAllText("/proc/" & detector.Id & "/stat").Split(" "c)(2))
+            Finally
+                If Not detector.HasExited Then Process.GetProcessById(detector.Id).Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PauseWithNoDetectorRunning()
+        Assert.Contains("No Commercial Detect Processes to Pause", Run("/p"))
+    End Sub
+
+    <Fact>
     Public Sub MissingFolderIsReportedAndTheOthersProcessed()
         File.WriteAllText(Rec("show.mpg"), "recording")
         Dim sOutput As String = Run("/once", Path.Combine(WorkDir, "missing"), RecDir)
