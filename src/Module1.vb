@@ -130,6 +130,7 @@ Module Module1
 
     Public bHideDebug As Boolean = True
     Public ProcessID As Integer = 0
+    Public sComSkipDirectory As String = "."
 
     Public Function RunProc(ByVal cmdLine As String, ByVal Args As String, ByVal WorkingDirectory As String) As Integer
         Dim myProcess As New Process()
@@ -448,10 +449,10 @@ Jumpout:
 
                 Console.WriteLine(Now() & ": CommercialDetect: " & fi.FullName)
                 SaveTextToFile("CommercialDetectManager.log", Now() & ": CommercialDetect: " & fi.FullName)
-                ' The executable, the ini file and the working directory are relative, so they
-                ' resolve against the current directory, and recordings are processed one at a
-                ' time.
-                RunProc("CommercialDetect.exe", "--ini=CommercialDetect.ini """ & fi.FullName & """", ".")
+                ' The executable runs from the /comskipdir folder (by default the current
+                ' directory), which is also its working directory, so the ini file resolves there
+                ' too, and recordings are processed one at a time.
+                RunProc(AddBackslash(sComSkipDirectory) & "CommercialDetect.exe", "--ini=CommercialDetect.ini """ & fi.FullName & """", sComSkipDirectory)
             End If
         Next
 
@@ -618,6 +619,7 @@ Jumpout:
                     ' Dropping the first 12 characters removes "/comskipdir=", so
                     ' "/comskipdir=C:\X" (16 characters) leaves "C:\X".
                     sArg = Right(sArg, Len(sArg) - 12) 'compensate for / and =
+                    sComSkipDirectory = sArg
                     Console.WriteLine(Now() & ": Commercial Detect Directory = " & sArg)
                     SaveTextToFile("CommercialDetectManager.log", Now() & ": /comskipdir=" & sArg)
                 Else

@@ -1,11 +1,13 @@
 ' Each test runs the built program as a user does, "mono CommercialDetectManager.exe ...", in a
-' temporary folder that is its current directory, with the stand-ins of stubs/bin on its PATH.
+' temporary folder that is its current directory, by default with the stand-ins of stubs/bin on
+' its PATH.
 Public Class ProgramTests
     Implements IDisposable
 
     Private ReadOnly ProgramPath As String = GetType(CommercialDetectManager.Module1).Assembly.Location
     Private ReadOnly StubsDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/bin"))
     Private ReadOnly WorkDir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
+    Private SearchPath As String = StubsDir & ":" & Environment.GetEnvironmentVariable("PATH")
     Private ReadOnly RecDir As String = Directory.CreateDirectory(Path.Combine(WorkDir, "rec")).FullName
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -15,7 +17,7 @@ Public Class ProgramTests
     Private Function Start(ByVal ParamArray sArgs() As String) As Process
         Dim info As New ProcessStartInfo("mono", """" & ProgramPath & """" & String.Concat(sArgs.Select(Function(s) " """ & s & """")))
         info.WorkingDirectory = WorkDir
-        info.EnvironmentVariables("PATH") = StubsDir & ":" & Environment.GetEnvironmentVariable("PATH")
+        info.EnvironmentVariables("PATH") = SearchPath
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
         Return Process.Start(info)
@@ -80,6 +82,14 @@ Public Class ProgramTests
     <Fact>
     Public Sub PauseWithNoDetectorRunning()
         Assert.Contains("No Commercial Detect Processes to Pause", Run("/p"))
+    End Sub
+
+    <Fact>
+    Public Sub ComSkipDirNamesTheDetectorsFolder()
+        SearchPath = Environment.GetEnvironmentVariable("PATH")
+        File.WriteAllText(Rec("show.mpg"), "recording")
+        Run("/once", "/comskipdir=" & StubsDir, RecDir)
+        Assert.True(File.Exists(Rec("show.txt")))
     End Sub
 
     <Fact>
