@@ -6,8 +6,8 @@ Public Class ProgramTests
 
     Private ReadOnly ProgramPath As String = GetType(CommercialDetectManager.Module1).Assembly.Location
     Private ReadOnly StubsDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/bin"))
-    Private ReadOnly WorkDir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
     Private SearchPath As String = StubsDir & ":" & Environment.GetEnvironmentVariable("PATH")
+    Private ReadOnly WorkDir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
     Private ReadOnly RecDir As String = Directory.CreateDirectory(Path.Combine(WorkDir, "rec")).FullName
 
     Public Sub Dispose() Implements IDisposable.Dispose
