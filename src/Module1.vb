@@ -110,7 +110,7 @@ Module Module1
         End Try
     End Function
 
-    Public Function SaveTextToFile(ByVal FullPath As String, ByVal strData As String, Optional ByVal ErrInfo As String = "") As Boolean
+    Public Function SaveTextToFile(ByVal FullPath As String, ByVal strData As String, Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
         Dim objReader As System.IO.TextWriter
         Try
@@ -165,8 +165,9 @@ Module Module1
         sExt = GetExtensionFromFileName(sThePathAndName, sFile)
 
         ' The extension and its dot are cut from the name, so "show.mpg" (8 characters) keeps the
-        ' left 4, "show".
-        GetNameWithNoExtensionFromPathAndName = Left(sName, Len(sName) - Len(sExt) - 1)
+        ' left 4, "show"; a name with no extension found is kept whole.
+        If Len(sExt) > 0 Then sName = Left(sName, Len(sName) - Len(sExt) - 1)
+        GetNameWithNoExtensionFromPathAndName = sName
 
     End Function
 
