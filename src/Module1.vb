@@ -112,14 +112,14 @@ Module Module1
 
     Public Function SaveTextToFile(ByVal FullPath As String, ByVal strData As String, Optional ByRef ErrInfo As String = "") As Boolean
         Dim bAns As Boolean = False
-        Dim objReader As System.IO.TextWriter
+        Dim objWriter As System.IO.TextWriter
         Try
             ' AppendText creates the file if needed and adds one line per call, and the relative
             ' log name resolves against the current directory.
-            objReader = System.IO.File.AppendText(FullPath)
-            objReader.WriteLine(strData)
-            objReader.Flush()
-            objReader.Close()
+            objWriter = System.IO.File.AppendText(FullPath)
+            objWriter.WriteLine(strData)
+            objWriter.Flush()
+            objWriter.Close()
             bAns = True
         Catch exc As Exception
             ErrInfo = exc.Message
