@@ -502,42 +502,42 @@ Jumpout:
     Public Function SuspendComSkipProcess() As Integer
         Dim prs As Process
         Dim pid As Integer
-        Dim process_count As Integer = 0
+        Dim last_pid As Integer = 0
         For Each prs In Process.GetProcessesByName("CommercialDetect")
             pid = prs.Id
             ' Each pause or resume starts ProcManager.exe and waits for it to exit before moving
             ' to the next process.
             RunProc("ProcManager.exe", pid & " /p", ".")
-            ' This keeps the id of the last matching process, not a count; it is 0 only when no
+            ' This keeps the id of the last matching process; it is 0 only when no
             ' process matched, which is all the caller tests.
-            process_count = pid
+            last_pid = pid
         Next
-        Return process_count
+        Return last_pid
     End Function
 
     Public Function ResumeComSkipProcess() As Integer
         Dim prs As Process
         Dim pid As Integer
-        Dim process_count As Integer = 0
+        Dim last_pid As Integer = 0
         For Each prs In Process.GetProcessesByName("CommercialDetect")
             pid = prs.Id
             RunProc("ProcManager.exe", pid & " /r", ".")
-            process_count = pid
+            last_pid = pid
         Next
 
-        Return process_count
+        Return last_pid
     End Function
 
     Public Function CheckComSkipProcess() As Integer
 
-        Dim process_count As Integer = 0
+        Dim last_pid As Integer = 0
         For Each prs In Process.GetProcessesByName("CommercialDetect")
             ' This also leaves the module-level ProcessID at the last matching id.
             ProcessID = prs.Id
-            process_count = ProcessID
+            last_pid = ProcessID
         Next
 
-        Return process_count
+        Return last_pid
     End Function
 
     Public Function ShowTrialModeNotice() As Integer
@@ -585,8 +585,8 @@ Jumpout:
                 ' video directory.
                 If Left(LCase(sArgs(i - 1)), 2) = "/p" Then
                     Console.WriteLine(Now() & ": Pausing all Commercial Detect Processes")
-                    Dim count = SuspendComSkipProcess()
-                    If count = 0 Then
+                    Dim last_pid = SuspendComSkipProcess()
+                    If last_pid = 0 Then
                         Console.WriteLine(Now() & ": No Commercial Detect Processes to Pause")
                     Else
                         Console.WriteLine(Now() & ": Commercial Detect Processes Found and Paused")
@@ -596,8 +596,8 @@ Jumpout:
 
                 ElseIf Left(LCase(sArgs(i - 1)), 2) = "/r" Then
                     Console.WriteLine(Now() & ": Resuming all Commercial Detect Processes")
-                    Dim count = ResumeComSkipProcess()
-                    If count = 0 Then
+                    Dim last_pid = ResumeComSkipProcess()
+                    If last_pid = 0 Then
                         Console.WriteLine(Now() & ": No Commercial Detect Processes to Resume")
                     Else
                         Console.WriteLine(Now() & ": Commercial Detect Processes Found and Resumed")
